@@ -12,7 +12,10 @@ namespace DownloadHelper
     {
         public const string accessKeyId = "<ACCESS_KEY_ID>";
         public const string accessKeySecret = "<ACCESS_KEY_SECRET>";
-        public const string endpoint = "oss-cn-shenzhen.aliyuncs.com";
+        // The OSS endpoint and the two download hosts can be pointed elsewhere by these settings.
+        public static string endpoint => Environment.GetEnvironmentVariable("OSS_ENDPOINT") ?? "oss-cn-shenzhen.aliyuncs.com";
+        public static string scenesHost => Environment.GetEnvironmentVariable("SCENES_HOST") ?? "https://scenes.example";
+        public static string filesHost => Environment.GetEnvironmentVariable("FILES_HOST") ?? "https://files.example";
         static OssClient client = null;
         static string inputPath = "";
         static string outputPath = "";
@@ -28,6 +31,8 @@ namespace DownloadHelper
             {
                 return;
             }
+            // gb2312, read by DownloadFileUTF8, is one of the code-page encodings.
+            Encoding.RegisterProvider(CodePagesEncodingProvider.Instance);
             inputPath = args[0];
             outputPath = args[1];
             string ProjectName = args[2];
@@ -176,28 +181,28 @@ namespace DownloadHelper
                 string tempStr = actionID == 0 ? "changeData" : "proLightData/" + actionID;
                 // The four files are fetched in a fixed order and their codes -1 to -4 follow that
                 // order; the first failure stops the rest.
-                if (!DownloadFile("https://scenes.example/data/data" + ProjectName + "/" + tempStr + "/decoration.json", inputPath + ProjectName + "/decoration.json"))
+                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/decoration.json", inputPath + ProjectName + "/decoration.json"))
                 {
                     status.state = "downloadfail -1";
                     newStatus = JsonConvert.SerializeObject(status);
                     File.WriteAllText(statusPath, newStatus);
                     return false;
                 }
-                if (!DownloadFile("https://scenes.example/data/data" + ProjectName + "/" + tempStr + "/objectPosition.json", inputPath + ProjectName + "/objectPosition.json"))
+                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/objectPosition.json", inputPath + ProjectName + "/objectPosition.json"))
                 {
                     status.state = "downloadfail -2";
                     newStatus = JsonConvert.SerializeObject(status);
                     File.WriteAllText(statusPath, newStatus);
                     return false;
                 }
-                if (!DownloadFile("https://scenes.example/data/data" + ProjectName + "/" + tempStr + "/vision.txt", inputPath + ProjectName + "/vision.txt"))
+                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/vision.txt", inputPath + ProjectName + "/vision.txt"))
                 {
                     status.state = "downloadfail -3";
                     newStatus = JsonConvert.SerializeObject(status);
                     File.WriteAllText(statusPath, newStatus);
                     return false;
                 }
-                string modelData = "https://scenes.example/data/data" + ProjectName + "/" + tempStr + "/Obj/floorplan.obj";
+                string modelData = scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/Obj/floorplan.obj";
                 // The Obj subfolder must exist before FileStream can create the model file in it.
                 Directory.CreateDirectory(inputPath + ProjectName + "/Obj/");
                 if (!DownloadFile(modelData, inputPath + ProjectName + "/Obj/floorplan.obj"))
@@ -249,7 +254,7 @@ namespace DownloadHelper
                         udatasmithName = temp[temp.Length - 1];
                         // The ticks query value changes on every request so a cached copy is not
                         // served.
-                        string dataUrl = string.Format("https://files.example/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, udatasmithName, DateTime.Now.Ticks);
+                        string dataUrl = string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, udatasmithName, DateTime.Now.Ticks);
                         Console.WriteLine(dataUrl);
                         if (!DownloadFile(dataUrl, inputPath + ProjectName + "/" + udatasmithName))
                         {
@@ -285,7 +290,7 @@ namespace DownloadHelper
                     {
                         string[] temp = data.Key.Split('/');
                         string meshName = temp[temp.Length - 1];
-                        if (!DownloadFile(string.Format("https://files.example/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, meshName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/" + meshName))
+                        if (!DownloadFile(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, meshName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/" + meshName))
                         {
                             Console.WriteLine("222");
                             status.state = "downloadfail -2";
@@ -298,7 +303,7 @@ namespace DownloadHelper
                     {
                         string[] temp = data.Key.Split('/');
                         string meshName = temp[temp.Length - 1];
-                        if (!DownloadFile(string.Format("https://files.example/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, meshName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/" + meshName))
+                        if (!DownloadFile(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, meshName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/" + meshName))
                         {
                             Console.WriteLine("222");
                             status.state = "downloadfail -3";
@@ -313,7 +318,7 @@ namespace DownloadHelper
                         string meshName = temp[temp.Length - 1];
                         // Every .obj key is saved as mesh.obj, so with several .obj keys the last
                         // one overwrites the others.
-                        if (!DownloadFile(string.Format("https://files.example/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, meshName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/mesh.obj"))
+                        if (!DownloadFile(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, meshName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/mesh.obj"))
                         {
                             Console.WriteLine("333");
                             status.state = "downloadfail -4";
@@ -329,7 +334,7 @@ namespace DownloadHelper
                         // Every .txt key is saved as MeshMatMap.txt; since DownloadFileUTF8 always
                         // returns true, code -5 is never written.
                         string filePath = inputPath + ProjectName + "/" + udatasmithName + "_Assets/MeshMatMap.txt";
-                        if (!DownloadFileUTF8(string.Format("https://files.example/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, matMapName, DateTime.Now.Ticks), filePath))
+                        if (!DownloadFileUTF8(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, matMapName, DateTime.Now.Ticks), filePath))
                         {
                             Console.WriteLine("444");
                             status.state = "downloadfail -5";
