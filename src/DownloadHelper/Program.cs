@@ -1,6 +1,7 @@
 using Aliyun.OSS;
 using Newtonsoft.Json;
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Net;
 using System.Text;
@@ -93,9 +94,9 @@ namespace DownloadHelper
                 HttpWebRequest Myrq = (HttpWebRequest)HttpWebRequest.Create(URL);
                 // Ten second limit for getting the response.
                 Myrq.Timeout = 10000;
-                HttpWebResponse myrp = (HttpWebResponse)Myrq.GetResponse();
-                Stream st = myrp.GetResponseStream();
-                Stream so = new FileStream(filename, FileMode.Create);
+                using HttpWebResponse myrp = (HttpWebResponse)Myrq.GetResponse();
+                using Stream st = myrp.GetResponseStream();
+                using Stream so = new FileStream(filename, FileMode.Create);
                 byte[] by = new byte[2048];
                 int osize = st.Read(by, 0, (int)by.Length);
                 while (osize > 0)
@@ -118,8 +119,8 @@ namespace DownloadHelper
         }
 
         /// <summary>
-        /// Reads the body as text and rewrites it to the file. This method always returns true,
-        /// even when the download throws, so callers never see a failure from it.
+        /// Reads the body as text and rewrites it to the file. Any exception is printed and turned
+        /// into false so the caller can record a failure code.
         /// </summary>
         static bool DownloadFileUTF8(string URL, string filename)
         {
@@ -145,6 +146,7 @@ namespace DownloadHelper
             catch (Exception ex)
             {
                 Console.WriteLine(ex.ToString());
+                return false;
             } // end of catch 
             return true;
 
@@ -237,19 +239,26 @@ namespace DownloadHelper
                 Console.WriteLine("domain/eHome/furniture/InitialData/" + postfix + "/" + ProjectName + "/");
                 listObjectsRequest.Prefix = "domain/eHome/furniture/InitialData/" + postfix + "/" + ProjectName + "/";
                 listObjectsRequest.Marker = "";
-                // Only the first listing page of at most 100 keys is used, and both passes below
-                // read this same list.
+                // The listing comes in pages of at most 100 keys; all pages are gathered, and both
+                // passes below read this same list.
                 listObjectsRequest.MaxKeys = 100;
                 Aliyun.OSS.ObjectListing list = client.ListObjects(listObjectsRequest);
+                var objects = new List<OssObjectSummary>(list.ObjectSummaries);
+                while (list.IsTruncated)
+                {
+                    listObjectsRequest.Marker = list.NextMarker;
+                    list = client.ListObjects(listObjectsRequest);
+                    objects.AddRange(list.ObjectSummaries);
+                }
                 string udatasmithName = "";
                 int count = 0;
                 // First pass: every .udatasmith or .fbx key is downloaded into the project folder,
                 // and the last match sets udatasmithName, which names the assets folder.
-                foreach (OssObjectSummary data in list.ObjectSummaries)
+                foreach (OssObjectSummary data in objects)
                 {
-                    count++;
                     if (data.Key.Contains(".udatasmith") || data.Key.Contains(".fbx"))
                     {
+                        count++;
                         string[] temp = data.Key.Split('/');
                         udatasmithName = temp[temp.Length - 1];
                         // The ticks query value changes on every request so a cached copy is not
@@ -266,8 +275,7 @@ namespace DownloadHelper
                         }
                     }
                 }
-                // count counts every listed key, so this fails only on an empty listing, not when
-                // no .udatasmith or .fbx key was found.
+                // count counts the .udatasmith and .fbx keys, so this fails when none was found.
                 if (count < 1)
                 {
                     Console.WriteLine("1.51.51.51.51.51.51.51.51.51.51.51.5");
@@ -277,14 +285,13 @@ namespace DownloadHelper
                     return false;
                 }
                 // Strips any backslash path and the extension, e.g. scene.udatasmith becomes
-                // scene. If no key matched, udatasmithName is empty, LastIndexOf returns -1 and
-                // Substring throws.
+                // scene.
                 udatasmithName = udatasmithName.Substring(udatasmithName.LastIndexOf("\\") + 1, udatasmithName.LastIndexOf(".") - udatasmithName.LastIndexOf("\\") - 1);
 
                 // Second pass: meshes, textures, the model and the material map all go into the
                 // name_Assets folder made here.
                 Directory.CreateDirectory(inputPath + ProjectName + "/" + udatasmithName + "_Assets/");
-                foreach (OssObjectSummary data in list.ObjectSummaries)
+                foreach (OssObjectSummary data in objects)
                 {
                     if (data.Key.Contains(".udsmesh"))
                     {
@@ -331,8 +338,7 @@ namespace DownloadHelper
                     {
                         string[] temp = data.Key.Split('/');
                         string matMapName = temp[temp.Length - 1];
-                        // Every .txt key is saved as MeshMatMap.txt; since DownloadFileUTF8 always
-                        // returns true, code -5 is never written.
+                        // Every .txt key is saved as MeshMatMap.txt.
                         string filePath = inputPath + ProjectName + "/" + udatasmithName + "_Assets/MeshMatMap.txt";
                         if (!DownloadFileUTF8(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, matMapName, DateTime.Now.Ticks), filePath))
                         {

@@ -30,7 +30,11 @@ namespace Aliyun.OSS
                 ? endpoint.GetLeftPart(UriPartial.Authority) + "/" + request.BucketName + "/" + query
                 : endpoint.Scheme + "://" + request.BucketName + "." + endpoint.Authority + "/" + query;
             XDocument result = XDocument.Parse(http.GetStringAsync(url).GetAwaiter().GetResult());
-            var listing = new ObjectListing();
+            var listing = new ObjectListing
+            {
+                IsTruncated = result.Root.Elements().Any(e => e.Name.LocalName == "IsTruncated" && e.Value == "true"),
+                NextMarker = result.Root.Elements().FirstOrDefault(e => e.Name.LocalName == "NextMarker")?.Value
+            };
             foreach (XElement contents in result.Root.Elements().Where(e => e.Name.LocalName == "Contents"))
             {
                 listing.ObjectSummaries.Add(new OssObjectSummary
@@ -58,6 +62,8 @@ namespace Aliyun.OSS
     public class ObjectListing
     {
         public List<OssObjectSummary> ObjectSummaries { get; } = new List<OssObjectSummary>();
+        public bool IsTruncated { get; set; }
+        public string NextMarker { get; set; }
     }
 
     public class OssObjectSummary

@@ -2,7 +2,8 @@
 // one small HTTP server on 127.0.0.1 that serves a folder. A GET with a prefix in its query is
 // OSS's ListObjects on the bucket named by the path's first segment, the folder of that name:
 // the keys of its files that start with prefix, sorted, after marker, at most max-keys, as an
-// XML ListBucketResult. Any other GET returns the file at the path, or 404 when it is missing.
+// XML ListBucketResult, with the last key as NextMarker when more remain. Any other GET returns
+// the file at the path, or 404 when it is missing.
 using System;
 using System.IO;
 using System.Linq;
@@ -60,6 +61,7 @@ namespace StandInServer
                     new XElement("Marker", marker),
                     new XElement("MaxKeys", maxKeys),
                     new XElement("IsTruncated", keys.Count > maxKeys ? "true" : "false"),
+                    keys.Count > maxKeys ? new XElement("NextMarker", keys[maxKeys - 1]) : null,
                     keys.Take(maxKeys).Select(k => new XElement("Contents", new XElement("Key", k))));
                 body = Encoding.UTF8.GetBytes(new XDocument(result).ToString());
                 context.Response.ContentType = "application/xml";

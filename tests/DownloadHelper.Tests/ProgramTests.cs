@@ -38,6 +38,15 @@ namespace DownloadHelper.Tests
                 // "材质" in gb2312.
                 Write(Bucket + project + "map.txt", new byte[] { 0xB2, 0xC4, 0xD6, 0xCA });
             }
+            // A second listing page: these sort between Chair.udatasmith and the other assets.
+            for (int i = 0; i < 100; i++)
+            {
+                Write(Bucket + "datasmitch/Chair/a" + i.ToString("D3") + ".png", new byte[1]);
+            }
+            Write(Bucket + "datasmitch/NoModel/part.udsmesh", new byte[1]);
+            Write(Bucket + "datasmitch/BadMap/BadMap.udatasmith", new byte[1]);
+            // Listed under a subfolder, so the files host has no map at the project's own path.
+            Write(Bucket + "datasmitch/BadMap/maps/map.txt", new byte[1]);
 
             var probe = new TcpListener(IPAddress.Loopback, 0);
             probe.Start();
@@ -143,6 +152,8 @@ namespace DownloadHelper.Tests
         [InlineData("scene", "Scene", "x", "downloadfail -0")]
         [InlineData("scene", "NoVision", "0", "downloadfail -3")]
         [InlineData("datafactory", "Empty", "0", "downloadfail -1.5")]
+        [InlineData("datafactory", "NoModel", "0", "downloadfail -1.5")]
+        [InlineData("datafactory", "BadMap", "0", "downloadfail -5")]
         public void FailureIsRecordedWithItsCodeAfterThreeAttempts(string type, string project, string id, string state)
         {
             string printed = Run(Start(project, type, id));
