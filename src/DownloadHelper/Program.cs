@@ -98,11 +98,11 @@ namespace DownloadHelper
                 using Stream st = myrp.GetResponseStream();
                 using Stream so = new FileStream(filename, FileMode.Create);
                 byte[] by = new byte[2048];
-                int osize = st.Read(by, 0, (int)by.Length);
+                int osize = st.Read(by, 0, by.Length);
                 while (osize > 0)
                 {
                     so.Write(by, 0, osize);
-                    osize = st.Read(by, 0, (int)by.Length);
+                    osize = st.Read(by, 0, by.Length);
                 }
                 so.Close();
                 st.Close();
@@ -204,10 +204,9 @@ namespace DownloadHelper
                     File.WriteAllText(statusPath, newStatus);
                     return false;
                 }
-                string modelData = scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/Obj/floorplan.obj";
                 // The Obj subfolder must exist before FileStream can create the model file in it.
                 Directory.CreateDirectory(inputPath + ProjectName + "/Obj/");
-                if (!DownloadFile(modelData, inputPath + ProjectName + "/Obj/floorplan.obj"))
+                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/Obj/floorplan.obj", inputPath + ProjectName + "/Obj/floorplan.obj"))
                 {
                     status.state = "downloadfail -4";
                     newStatus = JsonConvert.SerializeObject(status);
