@@ -91,23 +91,23 @@ namespace DownloadHelper
         {
             try
             {
-                HttpWebRequest Myrq = (HttpWebRequest)HttpWebRequest.Create(URL);
+                HttpWebRequest request = (HttpWebRequest)HttpWebRequest.Create(URL);
                 // Ten second limit for getting the response.
-                Myrq.Timeout = 10000;
-                using HttpWebResponse myrp = (HttpWebResponse)Myrq.GetResponse();
-                using Stream st = myrp.GetResponseStream();
-                using Stream so = new FileStream(filename, FileMode.Create);
-                byte[] by = new byte[2048];
-                int osize = st.Read(by, 0, by.Length);
-                while (osize > 0)
+                request.Timeout = 10000;
+                using HttpWebResponse response = (HttpWebResponse)request.GetResponse();
+                using Stream responseStream = response.GetResponseStream();
+                using Stream fileStream = new FileStream(filename, FileMode.Create);
+                byte[] buffer = new byte[2048];
+                int readSize = responseStream.Read(buffer, 0, buffer.Length);
+                while (readSize > 0)
                 {
-                    so.Write(by, 0, osize);
-                    osize = st.Read(by, 0, by.Length);
+                    fileStream.Write(buffer, 0, readSize);
+                    readSize = responseStream.Read(buffer, 0, buffer.Length);
                 }
-                so.Close();
-                st.Close();
-                myrp.Close();
-                Myrq.Abort();
+                fileStream.Close();
+                responseStream.Close();
+                response.Close();
+                request.Abort();
                 return true;
             }
             catch (Exception ex)
@@ -180,24 +180,24 @@ namespace DownloadHelper
                 }
                 // ID 0 selects the changeData folder; any other value selects proLightData/ID,
                 // e.g. ID 12 gives proLightData/12.
-                string tempStr = actionID == 0 ? "changeData" : "proLightData/" + actionID;
+                string dataFolder = actionID == 0 ? "changeData" : "proLightData/" + actionID;
                 // The four files are fetched in a fixed order and their codes -1 to -4 follow that
                 // order; the first failure stops the rest.
-                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/decoration.json", inputPath + ProjectName + "/decoration.json"))
+                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + dataFolder + "/decoration.json", inputPath + ProjectName + "/decoration.json"))
                 {
                     status.state = "downloadfail -1";
                     newStatus = JsonConvert.SerializeObject(status);
                     File.WriteAllText(statusPath, newStatus);
                     return false;
                 }
-                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/objectPosition.json", inputPath + ProjectName + "/objectPosition.json"))
+                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + dataFolder + "/objectPosition.json", inputPath + ProjectName + "/objectPosition.json"))
                 {
                     status.state = "downloadfail -2";
                     newStatus = JsonConvert.SerializeObject(status);
                     File.WriteAllText(statusPath, newStatus);
                     return false;
                 }
-                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/vision.txt", inputPath + ProjectName + "/vision.txt"))
+                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + dataFolder + "/vision.txt", inputPath + ProjectName + "/vision.txt"))
                 {
                     status.state = "downloadfail -3";
                     newStatus = JsonConvert.SerializeObject(status);
@@ -206,7 +206,7 @@ namespace DownloadHelper
                 }
                 // The Obj subfolder must exist before FileStream can create the model file in it.
                 Directory.CreateDirectory(inputPath + ProjectName + "/Obj/");
-                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + tempStr + "/Obj/floorplan.obj", inputPath + ProjectName + "/Obj/floorplan.obj"))
+                if (!DownloadFile(scenesHost + "/data/data" + ProjectName + "/" + dataFolder + "/Obj/floorplan.obj", inputPath + ProjectName + "/Obj/floorplan.obj"))
                 {
                     status.state = "downloadfail -4";
                     newStatus = JsonConvert.SerializeObject(status);
@@ -258,8 +258,8 @@ namespace DownloadHelper
                     if (data.Key.Contains(".udatasmith") || data.Key.Contains(".fbx"))
                     {
                         count++;
-                        string[] temp = data.Key.Split('/');
-                        udatasmithName = temp[temp.Length - 1];
+                        string[] keyParts = data.Key.Split('/');
+                        udatasmithName = keyParts[keyParts.Length - 1];
                         // The ticks query value changes on every request so a cached copy is not
                         // served.
                         string dataUrl = string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, udatasmithName, DateTime.Now.Ticks);
@@ -294,8 +294,8 @@ namespace DownloadHelper
                 {
                     if (data.Key.Contains(".udsmesh"))
                     {
-                        string[] temp = data.Key.Split('/');
-                        string meshName = temp[temp.Length - 1];
+                        string[] keyParts = data.Key.Split('/');
+                        string meshName = keyParts[keyParts.Length - 1];
                         if (!DownloadFile(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, meshName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/" + meshName))
                         {
                             Console.WriteLine("222");
@@ -307,9 +307,9 @@ namespace DownloadHelper
                     }
                     else if (data.Key.ToLower().Contains(".jpg") || data.Key.ToLower().Contains(".png") || data.Key.ToLower().Contains(".tga") || data.Key.ToLower().Contains(".jpeg"))
                     {
-                        string[] temp = data.Key.Split('/');
-                        string meshName = temp[temp.Length - 1];
-                        if (!DownloadFile(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, meshName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/" + meshName))
+                        string[] keyParts = data.Key.Split('/');
+                        string textureName = keyParts[keyParts.Length - 1];
+                        if (!DownloadFile(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, textureName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/" + textureName))
                         {
                             Console.WriteLine("222");
                             status.state = "downloadfail -3";
@@ -320,8 +320,8 @@ namespace DownloadHelper
                     }
                     else if (data.Key.ToLower().Contains(".obj"))
                     {
-                        string[] temp = data.Key.Split('/');
-                        string meshName = temp[temp.Length - 1];
+                        string[] keyParts = data.Key.Split('/');
+                        string meshName = keyParts[keyParts.Length - 1];
                         // Every .obj key is saved as mesh.obj, so with several .obj keys the last
                         // one overwrites the others.
                         if (!DownloadFile(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, meshName, DateTime.Now.Ticks), inputPath + ProjectName + "/" + udatasmithName + "_Assets/mesh.obj"))
@@ -335,8 +335,8 @@ namespace DownloadHelper
                     }
                     else if (data.Key.ToLower().Contains(".txt"))
                     {
-                        string[] temp = data.Key.Split('/');
-                        string matMapName = temp[temp.Length - 1];
+                        string[] keyParts = data.Key.Split('/');
+                        string matMapName = keyParts[keyParts.Length - 1];
                         // Every .txt key is saved as MeshMatMap.txt.
                         string filePath = inputPath + ProjectName + "/" + udatasmithName + "_Assets/MeshMatMap.txt";
                         if (!DownloadFileUTF8(string.Format(filesHost + "/domain/eHome/furniture/InitialData/{0}/{1}/{2}?v={3}", postfix, ProjectName, matMapName, DateTime.Now.Ticks), filePath))
